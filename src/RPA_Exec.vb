@@ -60,9 +60,9 @@ Public Class RPA_Exec
                 Execution_Src = Split(Exec_Src, Chr(13) & Chr(10))
             End If
 
-            ' The script ends up inside RPAModule.Main, within With obj_RPA and under On Error
-            ' GoTo RPA_Err_Rtn. The header's line count is measured at run time, so lines may be
-            ' added, but it must keep ending with a line break.
+            ' The script ends up inside RPAModule.Main, within With obj_RPA and inside a Try whose
+            ' Catch is in the footer. The header's line count is measured at run time, so lines
+            ' may be added, but it must keep ending with a line break.
             Dim execution_headder As String =
                         "Imports System" & Chr(13) & Chr(10) &
                         "Imports System.Math" & Chr(13) & Chr(10) &
@@ -201,20 +201,21 @@ Public Class RPA_Exec
                         "Public Class RPAModule" & Chr(13) & Chr(10) &
                         "Dim WithEvents RPA_Error_Check As New RPAErrCheck" & Chr(13) & Chr(10) &
                         "Public Function Main() As Boolean" & Chr(13) & Chr(10) &
-                        "On Error GoTo RPA_Err_Rtn" & Chr(13) & Chr(10) &
+                        "Try" & Chr(13) & Chr(10) &
                         "Dim obj_RPA As Object = New RPA()" & Chr(13) & Chr(10) &
                         "With obj_RPA" & Chr(13) & Chr(10)
 
             ' The leading line break keeps Return True on its own line. A runtime error in the
-            ' script jumps to RPA_Err_Rtn and Main returns False. Module1.filename is inserted
-            ' into a generated string literal that becomes the MsgBox title.
+            ' script is caught by the footer's Catch and Main returns False. Module1.filename is
+            ' inserted into a generated string literal that becomes the MsgBox title.
             Dim execution_footer As String =
                         Chr(13) & Chr(10) &
                         "Return True" & Chr(13) & Chr(10) &
                         "End With" & Chr(13) & Chr(10) &
                         "obj_RPA = Nothing" & Chr(13) & Chr(10) &
-                        "RPA_Err_Rtn:" & Chr(13) & Chr(10) &
+                        "Catch" & Chr(13) & Chr(10) &
                         "Return False" & Chr(13) & Chr(10) &
+                        "End Try" & Chr(13) & Chr(10) &
                         "End Function" & Chr(13) & Chr(10) &
                         "Private Sub RPA_Error(ByVal sender As Object, ByVal e As System.EventArgs) Handles RPA_Error_Check.ToError" & Chr(13) & Chr(10) &
                         "MSGBOX(""強制終了！  ToString  "" & RPA_Error_Check.ErrorString.ToString, vbCritical, """ & Module1.filename & """)" & Chr(13) & Chr(10) &
@@ -246,7 +247,7 @@ Public Class RPA_Exec
                             Execution_SrcString += SPChar_Replace(Trim(Execution_str).ToString) & Chr(13) & Chr(10)
 
                         Case "PUBLIC"       ' 宣言
-                            Execution_SrcString += SPChar_Replace(Trim(Execution_str).ToString) & Chr(13) & Chr(10)
+                            Execution_SrcString += "Dim" & SPChar_Replace(Trim(Execution_str).Substring(6)) & Chr(13) & Chr(10)
 
                         Case "LET"          ' 変数定義
                             ' Substring(4) drops "LET" plus one separator, so exactly one
@@ -365,8 +366,8 @@ Public Class RPA_Exec
             ' コンパイルオプションの設定
             cp.GenerateInMemory = True
             ' 参照アセンブリの設定
-            cp.ReferencedAssemblies.Add("system.dll")
-            cp.ReferencedAssemblies.Add("system.windows.forms.dll")
+            cp.ReferencedAssemblies.Add("System.dll")
+            cp.ReferencedAssemblies.Add("System.Windows.Forms.dll")
             cp.ReferencedAssemblies.Add("Microsoft.VisualBasic.dll")
             ' Needed for the generated Imports Microsoft.VisualBasic.Compatibility.VB6.
             cp.ReferencedAssemblies.Add("Microsoft.VisualBasic.Compatibility.dll")
