@@ -345,13 +345,14 @@ Public Class RPA_Exec
                             ' Names found in RPA.RPAList() become member calls on obj_RPA inside
                             ' the generated With block by getting a leading dot. Array.IndexOf
                             ' compares exactly, so only list entries spelled in upper case can
-                            ' match the upper-cased keyword. Unknown commands append no generated
-                            ' line and only add an error entry.
+                            ' match the upper-cased keyword. Unknown commands append an empty line,
+                            ' so numbering stays aligned, and add an error entry.
                             If Array.IndexOf(RPA.RPAList(), UCase(Keyword.Match(Trim(Execution_str)).Value)) <> -1 Then
                                 Execution_SrcString += "." & SPChar_Replace(Trim(Execution_str).ToString) & Chr(13) & Chr(10)
 
                             Else
                                 '==============================================================================================================================================
+                                Execution_SrcString += Chr(13) & Chr(10)
                                 Execution_ErrorMessage = Execution_ErrorMessage _
                                             & "エラー発生行：" & Execution_SrcLength & Environment.NewLine _
                                             & "エラーコード：" & "RPASYSTEM99" & Environment.NewLine _
@@ -381,9 +382,9 @@ Public Class RPA_Exec
                 Dim ErrorLine As Integer = 0
                 For Each ce In cr.Errors
                     ErrorLine = ce.Line - CountChar(execution_headder, Chr(13))
-                    ' UBound is the last index of the split array. Errors in header or footer code
-                    ' fall outside 1..UBound and are logged without a script line.
-                    If ErrorLine <= UBound(Execution_Src) And ErrorLine >= 1 Then
+                    ' Script lines are numbered 1 to UBound + 1. Errors in header or footer code
+                    ' fall outside that range and are logged without a script line.
+                    If ErrorLine <= UBound(Execution_Src) + 1 And ErrorLine >= 1 Then
                         Execution_ErrorMessage = Execution_ErrorMessage _
                             & "エラー発生行：" & ErrorLine & Environment.NewLine _
                             & "エラーコード：" & ce.ErrorNumber & Environment.NewLine _
