@@ -97,10 +97,10 @@ Public Class RPA_ExecTests
         ' The compile error is on the last line, which has no line break after it.
         Dim output As String = Run("KEY(1)", "JUMP 2", "LET x = 3")
         Assert.Equal("", output)
-        Dim entry As String = Assert.Single(LogEntries())
+        Dim entry As String = Assert.Single(LogEntries()).Replace(vbCrLf, vbLf)
         Assert.Contains("EntryType: 1", entry)
-        Assert.Contains("エラー発生行：2" & vbLf & "エラーコード：RPASYSTEM99", entry.Replace(vbCrLf, vbLf))
-        Assert.Contains("エラー発生行：3" & vbLf & "エラーコード：error BC30451", entry.Replace(vbCrLf, vbLf))
+        Assert.Contains("エラー発生行：2" & vbLf & "エラーコード：RPASYSTEM99", entry)
+        Assert.Contains("エラー発生行：3" & vbLf & "エラーコード：error BC30451", entry)
     End Sub
 
 End Class
