@@ -381,6 +381,8 @@ Public Class RPA_Exec
                 Dim ce As CodeDom.Compiler.CompilerError
                 Dim ErrorLine As Integer = 0
                 For Each ce In cr.Errors
+                    ' Warnings neither stop the script nor are logged.
+                    If ce.IsWarning Then Continue For
                     ErrorLine = ce.Line - CountChar(execution_headder, Chr(13))
                     ' Script lines are numbered 1 to UBound + 1. Errors in header or footer code
                     ' fall outside that range and are logged without a script line.

@@ -94,13 +94,15 @@ Public Class RPA_ExecTests
 
     <Fact>
     Public Sub Do_Something_LogsUnknownCommandAndCompileErrorAndRunsNothing()
-        ' The compile error is on the last line, which has no line break after it.
-        Dim output As String = Run("KEY(1)", "JUMP 2", "LET x = 3")
+        ' The compile error is on the last line, which has no line break after it. The unused
+        ' variable only gives a warning, which is not logged.
+        Dim output As String = Run("DIM unused As Integer", "KEY(1)", "JUMP 2", "LET x = 3")
         Assert.Equal("", output)
         Dim entry As String = Assert.Single(LogEntries()).Replace(vbCrLf, vbLf)
         Assert.Contains("EntryType: 1", entry)
-        Assert.Contains("エラー発生行：2" & vbLf & "エラーコード：RPASYSTEM99", entry)
-        Assert.Contains("エラー発生行：3" & vbLf & "エラーコード：error BC30451", entry)
+        Assert.Contains("エラー発生行：3" & vbLf & "エラーコード：RPASYSTEM99", entry)
+        Assert.Contains("エラー発生行：4" & vbLf & "エラーコード：BC30451", entry)
+        Assert.DoesNotContain("BC42024", entry)
     End Sub
 
 End Class
