@@ -422,15 +422,19 @@ Public Class RPA_Exec
             End If
 
             ' The generated source declares no namespace, so the unqualified class name resolves.
-            ' The Boolean returned by Main is ignored, so the success entry below is written even
-            ' when Main returned False.
+            ' Main returns False after a runtime error or QUIT False, and the entry below is then
+            ' an error.
             obj = cr.CompiledAssembly.CreateInstance("RPAModule")
-            obj.GetType.GetMethod("Main").Invoke(obj, Nothing)
+            Dim Execution_Result As Boolean = obj.GetType.GetMethod("Main").Invoke(obj, Nothing)
 
             If Not EventLog.SourceExists(SourceName) Then
                 EventLog.CreateEventSource(SourceName, "")
             End If
-            EventLog.WriteEntry(SourceName, "MagicCMD 処理が正常終了しました。" & vbCrLf & filename, EventLogEntryType.Information, 0, 0)
+            If Execution_Result Then
+                EventLog.WriteEntry(SourceName, "MagicCMD 処理が正常終了しました。" & vbCrLf & filename, EventLogEntryType.Information, 0, 0)
+            Else
+                EventLog.WriteEntry(SourceName, "MagicCMD 処理が異常終了しました。" & vbCrLf & filename, EventLogEntryType.Error, 0, 0)
+            End If
             If Not IsNothing(t) Then
                 t = Nothing
             End If

@@ -105,4 +105,13 @@ Public Class RPA_ExecTests
         Assert.DoesNotContain("BC42024", entry)
     End Sub
 
+    <Fact>
+    Public Sub Do_Something_LogsRuntimeErrorAsError()
+        Dim output As String = Run("DIM i As Integer", "KEY(1)", "LET i = 1 \ i", "KEY(2)")
+        Assert.Equal("KEY 1" & vbLf, output)
+        Dim entry As String = Assert.Single(LogEntries())
+        Assert.Contains("EntryType: 1", entry)
+        Assert.Contains("MagicCMD 処理が異常終了しました。", entry)
+    End Sub
+
 End Class
