@@ -336,10 +336,10 @@ Public Class RPA_Exec
                             Execution_SrcString += "MSGBOX(" & SPChar_Replace(Trim(Execution_str).Substring(4)) & ")" & Chr(13) & Chr(10)
 
                         Case "ERROR"
-                            ' The text is wrapped in quotes and so becomes a string literal.
-                            ' Assigning ErrorString raises ToError, whose handler in the footer
-                            ' shows the message and calls Application.Exit.
-                            Execution_SrcString += "RPA_Error_Check.ErrorString = """ & SPChar_Replace(Trim(Execution_str).Substring(6)) & """" & Chr(13) & Chr(10)
+                            ' The text is wrapped in quotes and so becomes a string literal, with
+                            ' its own quotes doubled. Assigning ErrorString raises ToError, whose
+                            ' handler in the footer shows the message and calls Application.Exit.
+                            Execution_SrcString += "RPA_Error_Check.ErrorString = """ & Replace(SPChar_Replace(Trim(Execution_str).Substring(6)), """", """""") & """" & Chr(13) & Chr(10)
 
                         Case Else
                             ' Names found in RPA.RPAList() become member calls on obj_RPA inside
