@@ -244,7 +244,7 @@ Public Class RPA_Exec
                     ' Integer" yields "DIM". Upper-casing makes script keywords case-insensitive.
                     Select Case UCase(Keyword.Match(Trim(Execution_str)).Value)
                         Case "DIM"          ' 変数宣言
-                            Execution_SrcString += SPChar_Replace(Trim(Execution_str).ToString) & Chr(13) & Chr(10)
+                            Execution_SrcString += SPChar_Replace(Trim(Execution_str)) & Chr(13) & Chr(10)
 
                         Case "PUBLIC"       ' 宣言
                             Execution_SrcString += "Dim" & SPChar_Replace(Trim(Execution_str).Substring(6)) & Chr(13) & Chr(10)
@@ -261,7 +261,7 @@ Public Class RPA_Exec
                             Execution_SrcString += "' " & Chr(13) & Chr(10)
 
                         Case "CONST"        ' 定数宣言
-                            Execution_SrcString += SPChar_Replace(Trim(Execution_str).ToString) & Chr(13) & Chr(10)
+                            Execution_SrcString += SPChar_Replace(Trim(Execution_str)) & Chr(13) & Chr(10)
 
                         Case "TRY"          ' TRY
                             Execution_SrcString += "Try" & Chr(13) & Chr(10)
@@ -279,7 +279,7 @@ Public Class RPA_Exec
                         '==============================================================================================================================================
                         Case "IF"           ' IF
                             ' Script IF lines are written without Then, so it is appended here.
-                            Execution_SrcString += SPChar_Replace(Trim(Execution_str).ToString) & " Then " & Chr(13) & Chr(10)
+                            Execution_SrcString += SPChar_Replace(Trim(Execution_str)) & " Then " & Chr(13) & Chr(10)
 
                         Case "ELSE"         ' ELSE
                             Execution_SrcString += "Else" & Chr(13) & Chr(10)
@@ -289,15 +289,15 @@ Public Class RPA_Exec
 
 
                         Case "FOR"          ' For
-                            Execution_SrcString += SPChar_Replace(Trim(Execution_str).ToString) & Chr(13) & Chr(10)
+                            Execution_SrcString += SPChar_Replace(Trim(Execution_str)) & Chr(13) & Chr(10)
                             Execution_FunctionStack.Push("FOR")
 
                         Case "NEXT"         ' Next
-                            Execution_SrcString += SPChar_Replace(Trim(Execution_str).ToString) & Chr(13) & Chr(10)
+                            Execution_SrcString += SPChar_Replace(Trim(Execution_str)) & Chr(13) & Chr(10)
                             Execution_FunctionStack.Pop()
 
                         Case "WHILE"        ' While
-                            Execution_SrcString += SPChar_Replace(Trim(Execution_str).ToString) & Chr(13) & Chr(10)
+                            Execution_SrcString += SPChar_Replace(Trim(Execution_str)) & Chr(13) & Chr(10)
                             Execution_FunctionStack.Push("WHILE")
 
                         Case "WEND"         ' WEND
@@ -348,7 +348,7 @@ Public Class RPA_Exec
                             ' match the upper-cased keyword. Unknown commands append an empty line,
                             ' so numbering stays aligned, and add an error entry.
                             If Array.IndexOf(RPA.RPAList(), UCase(Keyword.Match(Trim(Execution_str)).Value)) <> -1 Then
-                                Execution_SrcString += "." & SPChar_Replace(Trim(Execution_str).ToString) & Chr(13) & Chr(10)
+                                Execution_SrcString += "." & SPChar_Replace(Trim(Execution_str)) & Chr(13) & Chr(10)
 
                             Else
                                 '==============================================================================================================================================
