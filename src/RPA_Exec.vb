@@ -43,7 +43,7 @@ Public Class RPA_Exec
             Dim Execution_SrcString As String
             Dim Execution_Src() As String
             Dim Execution_ErrorMessage As String = ""
-            Dim Execution_SrcLength As Integer = 0
+            Dim Execution_SrcLine As Integer = 0
             Dim Execution_FunctionStack As New Stack(Of String)                         ' 関数ネスト保持スタック
             Dim Execution_TryCatchCount As Integer = 0                                  ' Try Catch 変換カウンター
             '==============================================================================================================================================
@@ -231,7 +231,7 @@ Public Class RPA_Exec
             Dim Keyword As Regex = New Regex("^.+?\b", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             '==============================================================================================================================================
             For Each Execution_str As String In Execution_Src
-                Execution_SrcLength = Execution_SrcLength + 1
+                Execution_SrcLine = Execution_SrcLine + 1
                 ' Blank lines still emit a line break so generated lines stay aligned with script
                 ' lines. This test must come before Substring(0, 1), which fails on an empty
                 ' string.
@@ -354,7 +354,7 @@ Public Class RPA_Exec
                                 '==============================================================================================================================================
                                 Execution_SrcString += Chr(13) & Chr(10)
                                 Execution_ErrorMessage = Execution_ErrorMessage _
-                                            & "エラー発生行：" & Execution_SrcLength & Environment.NewLine _
+                                            & "エラー発生行：" & Execution_SrcLine & Environment.NewLine _
                                             & "エラーコード：" & "RPASYSTEM99" & Environment.NewLine _
                                             & "エラー内容　：" & "指定された命令は存在しません。" & Environment.NewLine & Environment.NewLine
                             End If
