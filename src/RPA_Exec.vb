@@ -39,7 +39,6 @@ Public Class RPA_Exec
             Dim cr As CodeDom.Compiler.CompilerResults
             '==============================================================================================================================================
             ' プログラムを生成オブジェクト
-            Dim Execution_code As String
             Dim Execution_SrcString As String
             Dim Execution_Src() As String
             Dim Execution_ErrorMessage As String = ""
@@ -225,7 +224,6 @@ Public Class RPA_Exec
 
             '==============================================================================================================================================
             ' コード定義
-            Execution_code = execution_headder
             Execution_SrcString = ""
 
             Dim Keyword As Regex = New Regex("^.+?\b", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -376,7 +374,7 @@ Public Class RPA_Exec
             ' RPA() compile.
             cp.ReferencedAssemblies.Add(RPADllPath)
             ' コンパイル実行
-            cr = provider.CompileAssemblyFromSource(cp, (Execution_code & Execution_SrcString & execution_footer))
+            cr = provider.CompileAssemblyFromSource(cp, (execution_headder & Execution_SrcString & execution_footer))
             If (cr.Errors.Count > 0) Then
                 Dim ce As CodeDom.Compiler.CompilerError
                 Dim ErrorLine As Integer = 0
